@@ -61,7 +61,9 @@ Public Class JobTests
 
     Function AccessLog() As String
         Sh("kill " & Server.Id)
-        Return Server.StandardOutput.ReadToEnd()
+        Dim log = Server.StandardOutput.ReadToEnd()
+        Server.WaitForExit()
+        Return log
     End Function
 
     Function Start(ParamArray env As String()) As Process
