@@ -32,13 +32,14 @@ Public Class mainForm
         Try
             If bPacked Then
 
-                If Directory.Exists(whereToUnpack) Then
+                If Directory.Exists(whereToUnpack) AndAlso whereToUnpack <> whereToSave Then
                     Directory.Delete(whereToUnpack, True)
                 End If
 
                 If System.IO.File.Exists(whereToSave & FileName) Then
                     oZip = New Ionic.Zip.ZipFile(whereToSave & FileName)
-                    oZip.ExtractAll(whereToUnpack)
+                    oZip.ExtractAll(whereToUnpack, Ionic.Zip.ExtractExistingFileAction.OverwriteSilently)
+                    oZip.Dispose()
                 End If
                 startProcess(whereToUnpack, whatToStart)
 
@@ -48,6 +49,7 @@ Public Class mainForm
             End If
         Catch ex As Exception
             MessageBox.Show("Sa produs o eroare la despachetarea fisierelor. " & vbNewLine & "Reincercati descararea pachetului de upgrade." & vbNewLine & ex.Message, "Eroare", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            If oZip IsNot Nothing Then oZip.Dispose()
             If System.IO.File.Exists(whereToSave & FileName) Then
                 System.IO.File.Delete(whereToSave & FileName)
             End If
@@ -56,7 +58,7 @@ Public Class mainForm
 
     Private Sub ChangeTexts(ByVal length As Long, ByVal position As Long, ByVal percent As Integer, ByVal speed As Double)
         Label1.Text = "Marime: " & (Math.Round(length / 1024, 2)).ToString & " KB"
-        Label2.Text = "Descarcat " & (Math.Round(position / 1024, 2)).ToString & " KB din " & (Math.Round(length / 1024, 2)).ToString & "KB (" & ProgressBar1.Value & "%)"
+        Label2.Text = "Descarcat " & (Math.Round(position / 1024, 2)).ToString & " KB din " & (Math.Round(length / 1024, 2)).ToString & "KB (" & percent & "%)"
         If speed = -1 Then
             Label3.Text = "Viteza: calculez..."
         Else
@@ -69,10 +71,12 @@ Public Class mainForm
     Private Sub BackgroundWorker1_DoWork(ByVal sender As System.Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles BackgroundWorker1.DoWork
         Dim HttpRequest As HttpWebRequest
         Dim HttpResponse As HttpWebResponse
+        Dim myStream As FileStream = Nothing
         Try
             HttpRequest = HttpWebRequest.Create(whatToDownload & FileName)
             HttpResponse = HttpRequest.GetResponse
             If HttpResponse.ContentLength = whereYouWantToStart Then
+                HttpResponse.Close()
                 Dim safe As New DownloadCompleteSafe(AddressOf DownloadComplete)
                 Me.Invoke(safe, New [Object]() {False})
                 Exit Sub
@@ -84,6 +88,7 @@ Public Class mainForm
             If CType(HttpResponse.Headers("Accept-Ranges"), String) <> "bytes" Then
                 whereYouWantToStart = 0
             End If
+            HttpResponse.Close()
 
             HttpRequest.AddRange(Convert.ToInt32(whereYouWantToStart))
             HttpResponse = HttpRequest.GetResponse
@@ -107,8 +112,6 @@ Public Class mainForm
             Dim percent As Short = Math.Round((((position * 100) / length)))
             Me.Invoke(safe2, New [Object]() {length, position, percent, 0})
 
-            Dim myStream As FileStream
-
             If whereYouWantToStart > 0 Then
                 myStream = New FileStream(whereToSave & FileName, FileMode.Open)
                 myStream.Position = Convert.ToInt32(whereYouWantToStart)
@@ -119,6 +122,7 @@ Public Class mainForm
             Dim Timer As New Stopwatch
             Dim Speed As Double = -1
             Dim TimerCounter As Integer = 0
+            Dim TimerBytes As Long = 0
             While True
                 If BackgroundWorker1.CancellationPending Then
                     Exit While
@@ -141,10 +145,12 @@ Public Class mainForm
 
                 Timer.Stop()
                 TimerCounter += 1
+                TimerBytes += sizereaded
                 If TimerCounter >= 5 Then
-                    Speed = 20480 / (Timer.ElapsedMilliseconds / 1000)
+                    Speed = TimerBytes / Timer.Elapsed.TotalSeconds
                     Timer.Reset()
                     TimerCounter = 0
+                    TimerBytes = 0
                 End If
             End While
 
@@ -160,13 +166,15 @@ Public Class mainForm
             End If
 
         Catch ex As Exception
+            If myStream IsNot Nothing Then myStream.Close()
+            HttpResponse.Close()
             MsgBox("Sa produs o eroare in timpul descarcarii. " & ex.Message, MsgBoxStyle.Exclamation, "Eroare")
+            Me.Invoke(New DownloadCompleteSafe(AddressOf DownloadComplete), New [Object]() {True})
         End Try
     End Sub
 
     Private Sub btnCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCancel.Click
         BackgroundWorker1.CancelAsync()
-        Me.Close()
     End Sub
 
     Private Sub mainForm_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
@@ -265,9 +273,10 @@ Public Class mainForm
                 fileLen += bytesRead
             Loop While bytesRead > 0
 
-            assemblyBytes = New Byte(fileLen) {}
+            assemblyBytes = New Byte(fileLen - 1) {}
             input.Seek(0, IO.SeekOrigin.Begin)
             input.Read(assemblyBytes, 0, assemblyBytes.Length)
+            input.Close()
 
             loadedAssembly = System.Reflection.Assembly.Load(assemblyBytes)
             Return loadedAssembly

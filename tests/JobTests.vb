@@ -108,6 +108,14 @@ Public Class JobTests
         Dim output = Finish(Start())
         Assert.Equal(Package, File.ReadAllBytes(Saved))
         AssertUnpackedAndStarted(output)
+
+        ' as on Windows, the package lies in the folder it is unpacked into, and a later start resumes it there
+        File.Delete(Saved)
+        File.WriteAllBytes(Path.Combine(Run, Unpacked, "u7.2.9.11.zip"), Package.Take(1000).ToArray())
+        Sh($"ln -s '{Unpacked}/u7.2.9.11.zip' '{Saved}'")
+        output = Finish(Start())
+        Assert.Equal(Package, File.ReadAllBytes(Saved))
+        AssertUnpackedAndStarted(output)
     End Sub
 
     <Fact>
@@ -137,7 +145,6 @@ Public Class JobTests
         Dim program = Start()
         WaitFor(Function() File.Exists(Saved) AndAlso New FileInfo(Saved).Length > 0, "the download")
         Click("Descarcare fisier upgrade", "Renunta")
-        Click("Eroare", "OK") ' Mono aborts the download thread, whose catch reports it
         AssertNothingStarted(Finish(program))
         Assert.InRange(New FileInfo(Saved).Length, 1, Package.Length - 1)
     End Sub
