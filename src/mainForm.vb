@@ -185,7 +185,7 @@ Public Class mainForm
         End If
 
         AddHandler currentDomain.AssemblyResolve, AddressOf MyResolveEventHandler
-        SetGolbals()
+        SetGlobals()
 
     End Sub
 
@@ -221,7 +221,7 @@ Public Class mainForm
         Return sdbp
     End Function
 
-    Private Sub SetGolbals()
+    Private Sub SetGlobals()
         Try
             If Not Directory.Exists(BaseDir) Then
                 Directory.CreateDirectory(BaseDir)
