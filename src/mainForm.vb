@@ -82,10 +82,9 @@ Public Class mainForm
                 Exit Sub
             End If
 
-            HttpRequest = Nothing
             HttpRequest = HttpWebRequest.Create(whatToDownload & FileName)
 
-            If CType(HttpResponse.Headers("Accept-Ranges"), String) <> "bytes" Then
+            If HttpResponse.Headers("Accept-Ranges") <> "bytes" Then
                 whereYouWantToStart = 0
             End If
             HttpResponse.Close()
@@ -204,8 +203,7 @@ Public Class mainForm
         Dim sdbp As String = ""
         Try
             Dim regPath As String = "SOFTWARE\ODBC\ODBC.INI\brivinia3"
-            Dim regKey As Microsoft.Win32.RegistryKey = Nothing
-            regKey = My.Computer.Registry.LocalMachine.OpenSubKey(regPath)
+            Dim regKey As Microsoft.Win32.RegistryKey = My.Computer.Registry.LocalMachine.OpenSubKey(regPath)
             If Not IsNothing(regKey) Then
                 sdbp = regKey.GetValue("SourceDB")
                 If System.IO.File.Exists(sdbp) Then
@@ -258,7 +256,6 @@ Public Class mainForm
     Private Shared Function MyResolveEventHandler(ByVal sender As Object, ByVal args As ResolveEventArgs) As System.Reflection.Assembly
         Try
             Dim thisAssembly As System.Reflection.Assembly = System.Reflection.Assembly.GetExecutingAssembly()
-            Dim loadedAssembly As System.Reflection.Assembly = Nothing
             Dim assemblyBytes() As Byte = Nothing
 
             Dim keyname As String = thisAssembly.GetName().Name
@@ -278,8 +275,7 @@ Public Class mainForm
             input.Read(assemblyBytes, 0, assemblyBytes.Length)
             input.Close()
 
-            loadedAssembly = System.Reflection.Assembly.Load(assemblyBytes)
-            Return loadedAssembly
+            Return System.Reflection.Assembly.Load(assemblyBytes)
         Catch ex As Exception
             MsgBox("Programul nu poate sa ruleze in acest context.", MsgBoxStyle.Critical)
             Return Nothing
