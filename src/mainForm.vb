@@ -130,7 +130,7 @@ Public Class mainForm
                 Timer.Start()
 
                 Dim buffer(4095) As Byte
-                Dim sizereaded As Integer = HttpResponse.GetResponseStream.Read(buffer, 0, 4096)
+                Dim sizereaded As Integer = HttpResponse.GetResponseStream.Read(buffer, 0, buffer.Length)
 
                 position += sizereaded
                 percent = Math.Round((((position * 100) / length)))
